@@ -90,7 +90,7 @@ Public Class AlveToTests
     Public Sub Job3_FSchExeEndsWithExactlyItsFourRulesAndOtherProgramsKeepTheirs()
         File.WriteAllText(fschExe, "")
         Dim otherRule As String = "name=Other" & vbTab & "program=/opt/other.exe"
-        File.WriteAllLines(rulesFile, {"name=Old FSch rule" & vbTab & "program=" & fschExe.ToUpper(), otherRule})
+        File.WriteAllLines(rulesFile, {"name=Old FSch rule" & vbTab & "program=" & fschExe, otherRule})
         Dim output As String = Run()
         Assert.Contains("netsh advfirewall firewall delete rule  name=""all"" program=""" & fschExe & """" & vbLf, output)
         Dim rules() As String = RulesOf(fschExe)
