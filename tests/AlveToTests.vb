@@ -21,8 +21,13 @@ Public Class AlveToTests
 
     Public Sub New()
         Directory.CreateDirectory(root & "/tmp")
+        InstallHelper(install & "Helper\")
+    End Sub
+
+    ''' <summary>Copies the built AlveTo.exe and its DLL stand-in to the given folder prefix.</summary>
+    Private Sub InstallHelper(ByVal helperFolder As String)
         For Each name As String In {"AlveTo.exe", "AlveTo.exe.config"}
-            File.Copy(Path.Combine(AppContext.BaseDirectory, name), install & "Helper\" & name)
+            File.Copy(Path.Combine(AppContext.BaseDirectory, name), helperFolder & name)
         Next
     End Sub
 
@@ -57,9 +62,7 @@ Public Class AlveToTests
         ' FSch.exe one real folder above, but the path that mono is given holds no backslash.
         Directory.CreateDirectory(root & "/Helper")
         File.WriteAllText(root & "/FSch.exe", "")
-        For Each name As String In {"AlveTo.exe", "AlveTo.exe.config"}
-            File.Copy(install & "Helper\" & name, root & "/Helper/" & name)
-        Next
+        InstallHelper(root & "/Helper/")
         Assert.Equal("", Run("Helper/AlveTo.exe"))
         Assert.False(File.Exists(rulesFile))
         Assert.Empty(Directory.GetFileSystemEntries(root & "/tmp"))
