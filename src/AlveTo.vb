@@ -123,11 +123,18 @@ Module AlveTo
         '
         If System.IO.File.Exists(fileBAT) Then System.IO.File.Delete(fileBAT)
         ' The file name is fixed, so any copy left by an earlier run is deleted first.
-        sr = New System.IO.StreamWriter(fileBAT, False)
+        ' CMD reads a batch file in the OEM code page, so the script is written in it too.
+        Dim oem As System.Text.Encoding = System.Text.Encoding.GetEncoding( _
+            System.Globalization.CultureInfo.CurrentCulture.TextInfo.OEMCodePage)
+        sr = New System.IO.StreamWriter(fileBAT, False, oem)
         sr.Write(script)
         sr.Flush()
         sr.Close()
         sr = Nothing
+        ' Held open for reading alone until the run ends, so that no other process can rewrite the
+        ' file while the elevation prompt waits.
+        Dim lockBAT As New System.IO.FileStream(fileBAT, System.IO.FileMode.Open, _
+            System.IO.FileAccess.Read, System.IO.FileShare.Read)
         '
         p = New System.Diagnostics.Process()
         '
@@ -141,10 +148,19 @@ Module AlveTo
         si.Verb = "runas"
         '
         p.StartInfo = si
-        p.Start()
-        ' Waits at most 900000 ms, which is 15 minutes.
-        p.WaitForExit(900000)
+        Try
+            ' Runs only what was written above, not what another process put there before the lock.
+            If New System.IO.StreamReader(lockBAT, oem).ReadToEnd() = oem.GetString(oem.GetBytes(script)) Then
+                p.Start()
+                ' Waits at most 900000 ms, which is 15 minutes.
+                p.WaitForExit(900000)
+            End If
+        Catch ex As System.ComponentModel.Win32Exception
+            ' A declined elevation prompt ends here, and nothing has run.
+            cmdOut = ex.Message
+        End Try
         p.Close()
+        lockBAT.Close()
         '
         Console.WriteLine(cmdOut)
         '

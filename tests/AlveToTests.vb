@@ -35,12 +35,12 @@ Public Class AlveToTests
         Directory.Delete(root, True)
     End Sub
 
-    Private Function Run(Optional ByVal exePath As String = "App\Helper\AlveTo.exe") As String
+    Private Function Run(Optional ByVal exePath As String = "App\Helper\AlveTo.exe", Optional ByVal standInsOnPath As Boolean = True) As String
         Dim si As New ProcessStartInfo("mono", {exePath})
         si.WorkingDirectory = root
         si.RedirectStandardOutput = True
-        si.Environment("PATH") = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "../../../../stubs/bin")) _
-            & ":" & Environment.GetEnvironmentVariable("PATH")
+        si.Environment("PATH") = If(standInsOnPath, Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "../../../../stubs/bin")) _
+            & ":", "") & Environment.GetEnvironmentVariable("PATH")
         si.Environment("TMPDIR") = root & "/tmp/"
         si.Environment("NETSH_FIREWALL_RULES") = rulesFile
         si.Environment("REGSVR32_REGISTERED") = registeredFile
@@ -104,6 +104,10 @@ Public Class AlveToTests
                     & vbTab & "protocol=" & kind(0) & vbTab))
         Next
         Assert.Contains(otherRule, File.ReadAllLines(rulesFile))
+        Assert.Empty(Directory.GetFileSystemEntries(root & "/tmp"))
+        ' CMD fails to start, as when the elevation prompt is declined: the helper still ends
+        ' normally and leaves no batch file.
+        Run(standInsOnPath:=False)
         Assert.Empty(Directory.GetFileSystemEntries(root & "/tmp"))
     End Sub
 

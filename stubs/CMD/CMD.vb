@@ -1,6 +1,7 @@
 ''' <summary>
 ''' Stand-in for Windows' command interpreter cmd.exe, which this host lacks. Only what AlveTo's
-''' batch file uses: CMD /C "file" runs the file line by line. A leading @ is dropped, REM lines
+''' batch file uses: CMD /C "file" runs the file line by line, read in the OEM code page of the
+''' current culture as cmd.exe reads it. A leading @ is dropped, REM lines
 ''' are skipped, SETLOCAL and ENDLOCAL hold no state here, ECHO prints its text, and CALL runs the
 ''' program it names from PATH with the line's arguments, split at their double quotes as Windows
 ''' splits them. A failing CALL does not stop the lines after it.
@@ -93,7 +94,8 @@ Module CMD
         End If
         '
         Dim errorLevel As Integer = 0
-        For Each line As String In System.IO.File.ReadAllLines(fileBAT)
+        For Each line As String In System.IO.File.ReadAllLines(fileBAT, System.Text.Encoding.GetEncoding( _
+                Globalization.CultureInfo.CurrentCulture.TextInfo.OEMCodePage))
             Dim command As String = line.Trim()
             If command.StartsWith("@") Then command = command.Substring(1).TrimStart()
             Dim blank As Integer = command.IndexOfAny({" "c, vbTab(0)})
