@@ -180,7 +180,7 @@ Module AlveTo
         '
         Dim args() As String = System.Environment.GetCommandLineArgs
         '
-        Dim aFTSExeFolder As String = ""
+        Dim aHelperFolder As String = ""
         Dim aWorkingFolder As String = ""
         '
         Dim lstCmdStrings As List(Of String)
@@ -188,16 +188,16 @@ Module AlveTo
         '
         Dim aLanguage As String = ""
         '
-        aFTSExeFolder = args(0)
+        aHelperFolder = args(0)
         ' Without a backslash, Substring(0, -1) below would throw.
-        If aFTSExeFolder = "" Or aFTSExeFolder.LastIndexOf("\") < 0 Then
+        If aHelperFolder = "" Or aHelperFolder.LastIndexOf("\") < 0 Then
             Exit Sub
         End If
-        aFTSExeFolder = _
-            aFTSExeFolder.Substring(0, aFTSExeFolder.LastIndexOf("\"))
+        aHelperFolder = _
+            aHelperFolder.Substring(0, aHelperFolder.LastIndexOf("\"))
         ' For example, "C:\App\Helper\AlveTo.exe" gives "C:\App\Helper" and then "C:\App\".
         aWorkingFolder = _
-            aFTSExeFolder.Substring(0, aFTSExeFolder.LastIndexOf("\") + 1)
+            aHelperFolder.Substring(0, aHelperFolder.LastIndexOf("\") + 1)
         ' Makes sure the folder ends in "\" so file names can be appended directly.
         If ((aWorkingFolder.Length > 1) AndAlso _
             (aWorkingFolder.Substring(aWorkingFolder.Length - 1, 1) <> "\")) Then
