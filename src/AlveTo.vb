@@ -83,7 +83,7 @@ Module AlveTo
         If listOfCommands.Count = 0 Then Return ""
         '
         Dim script As String
-        Dim sr As System.IO.StreamWriter
+        Dim sw As System.IO.StreamWriter
         '
         Dim fileBAT As String
         Dim p As System.Diagnostics.Process
@@ -94,7 +94,7 @@ Module AlveTo
         Next
         '
         script = ""
-        sr = Nothing
+        sw = Nothing
         fileBAT = ""
         '
         script += "@REM Do not use " & Chr(34) & "echo off" & Chr(34) & _
@@ -126,11 +126,11 @@ Module AlveTo
         ' CMD reads a batch file in the OEM code page, so the script is written in it too.
         Dim oem As System.Text.Encoding = System.Text.Encoding.GetEncoding( _
             System.Globalization.CultureInfo.CurrentCulture.TextInfo.OEMCodePage)
-        sr = New System.IO.StreamWriter(fileBAT, False, oem)
-        sr.Write(script)
-        sr.Flush()
-        sr.Close()
-        sr = Nothing
+        sw = New System.IO.StreamWriter(fileBAT, False, oem)
+        sw.Write(script)
+        sw.Flush()
+        sw.Close()
+        sw = Nothing
         ' Held open for reading alone until the run ends, so that no other process can rewrite the
         ' file while the elevation prompt waits.
         Dim lockBAT As New System.IO.FileStream(fileBAT, System.IO.FileMode.Open, _
