@@ -57,7 +57,7 @@ Public Class AlveToTests
     End Function
 
     <Fact>
-    Public Sub Job1_WithoutFSchExeOrABackslashInItsPathItEndsAtOnce()
+    Public Sub WithoutFSchExeOrABackslashInItsPathItEndsAtOnce()
         Assert.Equal("", Run())
         ' FSch.exe one real folder above, but the path that mono is given holds no backslash.
         Directory.CreateDirectory(root & "/Helper")
@@ -78,7 +78,7 @@ Public Class AlveToTests
     End Sub
 
     <Fact>
-    Public Sub Job2_ReadmeFilesPickTheLanguageOfTheRules()
+    Public Sub ReadmeFilesPickTheLanguageOfTheRules()
         File.WriteAllText(fschExe, "")
         AssertLanguage("English", "an award-winning")
         File.WriteAllText(install & "LisezMoi.rtf", "")
@@ -90,7 +90,7 @@ Public Class AlveToTests
     End Sub
 
     <Fact>
-    Public Sub Job3_FSchExeEndsWithExactlyItsFourRulesAndOtherProgramsKeepTheirs()
+    Public Sub FSchExeEndsWithExactlyItsFourRulesAndOtherProgramsKeepTheirs()
         File.WriteAllText(fschExe, "")
         Dim otherRule As String = "name=Other" & vbTab & "program=/opt/other.exe"
         File.WriteAllLines(rulesFile, {"name=Old FSch rule" & vbTab & "program=" & fschExe, otherRule})
@@ -112,7 +112,7 @@ Public Class AlveToTests
     End Sub
 
     <Fact>
-    Public Sub Job4_TypeLibraryIsRegisteredAfterTheFirewallCommandsOnlyWhenThere()
+    Public Sub TypeLibraryIsRegisteredAfterTheFirewallCommandsOnlyWhenThere()
         File.WriteAllText(fschExe, "")
         Assert.DoesNotContain("regsvr32", Run())
         Assert.False(File.Exists(registeredFile))
